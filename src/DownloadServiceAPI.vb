@@ -1,3 +1,4 @@
+<ComClass(DownloadServiceAPI.ClassId, DownloadServiceAPI.InterfaceId, DownloadServiceAPI.EventsId)>
 Public Class DownloadServiceAPI
 Public Const ClassId As String = "5e91b11f-e37b-4b63-9269-a1cbe7a572b9"
 
@@ -28,6 +29,7 @@ Public Const EventsId As String = "f95ac114-f2c6-4f9a-974b-239f359d1214"
 
     Public Shared AttemptedLogin As Boolean = False
     Public Shared HasLoggedIn As Boolean = False
+    Public Shared ServiceURL As String = "https://api.gamesdbase.com/"
     Private _Session As String
     Public UserType As Integer
     ''' <summary>
@@ -45,7 +47,7 @@ Public Const EventsId As String = "f95ac114-f2c6-4f9a-974b-239f359d1214"
 
         ' Any network error is swallowed here and shows up only as a False return.
         Try
-            result = oWeb.UploadString("https://api.gamesdbase.com/login.aspx", data)
+            result = oWeb.UploadString(ServiceURL & "login.aspx", data)
             ' Mid is 1-based and InStr returns the start of the match, so adding the 9 characters
             ' of Session=" lands on the value. For example, Session="abc" gives 1 + 9 = 10, and
             ' the value read is abc.
@@ -85,7 +87,7 @@ Public Const EventsId As String = "f95ac114-f2c6-4f9a-974b-239f359d1214"
     Public Function GetSystems() As System()
         Dim result As String = ""
         Try
-            result = Me.DownloadString("https://api.gamesdbase.com/getsystems.aspx?sessionid=" & Me._Session)
+            result = Me.DownloadString(ServiceURL & "getsystems.aspx?sessionid=" & Me._Session)
         Catch ex As Exception
         End Try
 
@@ -138,7 +140,7 @@ Public Const EventsId As String = "f95ac114-f2c6-4f9a-974b-239f359d1214"
         '' Get the Media Extensions list (Such As png, jpg, jpeg, mp4, avi, Each image could have different file extensions
         result = ""
         Try
-            result = Me.DownloadString("https://api.gamesdbase.com/getmedias.aspx?sessionid=" & Me._Session)
+            result = Me.DownloadString(ServiceURL & "getmedias.aspx?sessionid=" & Me._Session)
         Catch ex As Exception
             ' Unlike the systems request, a failure here throws straight away.
             Throw New Exception("Error downloading media extensions")
@@ -224,7 +226,7 @@ Public Const EventsId As String = "f95ac114-f2c6-4f9a-974b-239f359d1214"
     Public Function Search(ByVal Text As String, ByVal MediaType As String, ByVal SystemID As String) As SearchResult
         Dim result As String = ""
         Try
-            result = Me.DownloadString("https://api.gamesdbase.com/search.aspx?search=" & Global.System.Web.HttpUtility.UrlEncode(Text) & "&system=" & SystemID & "&media=" & MediaType & "&sessionid=" & Me._Session)
+            result = Me.DownloadString(ServiceURL & "search.aspx?search=" & Global.System.Web.HttpUtility.UrlEncode(Text) & "&system=" & SystemID & "&media=" & MediaType & "&sessionid=" & Me._Session)
         Catch ex As Exception
             ' Static keeps this count across calls on this instance. A failure before the eleventh
             ' leaves result empty and returns a not-found result.
@@ -299,7 +301,7 @@ Public Const EventsId As String = "f95ac114-f2c6-4f9a-974b-239f359d1214"
         End If
         Dim result() As Byte
         Try
-            result = wc.UploadValues(New Uri("https://api.gamesdbase.com/searchbulk.aspx?system=" & SystemID & "&media=" & MediaType & "&sessionid=" & Me._Session), "POST", vals)
+            result = wc.UploadValues(New Uri(ServiceURL & "searchbulk.aspx?system=" & SystemID & "&media=" & MediaType & "&sessionid=" & Me._Session), "POST", vals)
         Catch
             wc.Dispose()
             wc = Nothing
