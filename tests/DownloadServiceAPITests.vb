@@ -90,9 +90,8 @@ Public Class DownloadServiceAPITests
 
     <Fact>
     Public Sub SearchBulk_UnreachableServer_GivesEmpty()
-        Dim API = LoggedIn()
         DownloadServiceAPI.ServiceURL = "http://127.0.0.1:" & FreePort() & "/"
-        Assert.Equal("", API.SearchBulk({"Mario.png"}, "Box", "Nintendo_64"))
+        Assert.Equal("", New DownloadServiceAPI().SearchBulk({"Mario.png"}, "Box", "Nintendo_64"))
     End Sub
 
     <Fact>

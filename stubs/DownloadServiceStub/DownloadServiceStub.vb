@@ -5,7 +5,8 @@
 '' its media types, holding the files.
 '' Started as: dotnet run --project stubs/DownloadServiceStub -- FOLDER PORT
 Public Module DownloadServiceStub
-    Private Sessions As New Global.System.Collections.Concurrent.ConcurrentDictionary(Of String, Boolean)
+    '' Only the listening thread reads and writes this.
+    Private Sessions As New HashSet(Of String)
 
     Sub Main(ByVal args As String())
         Start(args(0), CInt(args(1)))
@@ -18,7 +19,7 @@ Public Module DownloadServiceStub
         Dim Listener As New Net.HttpListener
         Listener.Prefixes.Add("http://127.0.0.1:" & Port & "/")
         Listener.Start()
-        Dim Loop1 As New Threading.Thread(
+        Dim Listening As New Threading.Thread(
             Sub()
                 While Listener.IsListening
                     Try
@@ -27,8 +28,8 @@ Public Module DownloadServiceStub
                     End Try
                 End While
             End Sub)
-        Loop1.IsBackground = True
-        Loop1.Start()
+        Listening.IsBackground = True
+        Listening.Start()
         Return Listener
     End Function
 
@@ -38,13 +39,12 @@ Public Module DownloadServiceStub
         Dim Query = Request.QueryString
         Dim Form = Web.HttpUtility.ParseQueryString(New IO.StreamReader(Request.InputStream).ReadToEnd())
         Dim Lines As New List(Of String)
-        Context.Response.StatusCode = 200
         If Page = "login.aspx" Then
             For Each User In IO.File.ReadAllLines(IO.Path.Combine(Folder, "users.txt"))
                 Dim Parts As String() = Split(User, ",")
                 If UBound(Parts) = 2 AndAlso Parts(0) = Form("user") AndAlso Parts(1) = Form("api") Then
                     Dim Session As String = Guid.NewGuid().ToString("N")
-                    Sessions(Session) = True
+                    Sessions.Add(Session)
                     Lines.Add("<Login Session=""" & Session & """ UserType=""" & Trim(Parts(2)) & """/>")
                     Exit For
                 End If
@@ -58,7 +58,7 @@ Public Module DownloadServiceStub
             Else
                 Context.Response.StatusCode = 404
             End If
-        ElseIf Not Sessions.ContainsKey(Query("sessionid") & "") Then
+        ElseIf Not Sessions.Contains(Query("sessionid") & "") Then
             Context.Response.StatusCode = 403
         ElseIf Page = "getsystems.aspx" Then
             For Each SystemFolder In IO.Directory.GetDirectories(Folder)
