@@ -175,30 +175,30 @@ Public Const EventsId As String = "f95ac114-f2c6-4f9a-974b-239f359d1214"
         '' Make sure each system also has all of its media extensions available
         Dim ReturnS(SysA.Count - 1) As System
         Dim Parts As String()
-        Dim ExtensionParts As String()
+        Dim MediaNames As String()
         Dim MediaParts As String()
-        Dim Qty2 As Integer
-        Dim IP2 As String
-        Dim IP3 As String()
+        Dim CurrentExtension As Integer
+        Dim MediaLine As String
+        Dim MediaExtensions As String()
         For CurrentLine = 0 To SysA.Count - 1
             Parts = Split(SysA(CurrentLine).ToString, "||")
             ReturnS(CurrentLine).Name = Trim(Parts(0))
             ReturnS(CurrentLine).ID = Trim(Parts(1))
             ' The system's media list is comma-separated, and each entry becomes one Media with
             ' the same name.
-            ExtensionParts = Split(Parts(2), ",")
-            ReDim ReturnS(CurrentLine).Medias(UBound(ExtensionParts))
-            For CurrentLine2 = 0 To UBound(ExtensionParts)
-                ReturnS(CurrentLine).Medias(CurrentLine2).Name = ExtensionParts(CurrentLine2)
+            MediaNames = Split(Parts(2), ",")
+            ReDim ReturnS(CurrentLine).Medias(UBound(MediaNames))
+            For CurrentMedia = 0 To UBound(MediaNames)
+                ReturnS(CurrentLine).Medias(CurrentMedia).Name = MediaNames(CurrentMedia)
                 ' The first media with a matching name wins. A media with no match keeps
                 ' Extensions as Nothing.
-                For Each IP2 In MediaA
-                    MediaParts = Split(IP2, "||")
-                    If LCase(MediaParts(0)) = LCase(ReturnS(CurrentLine).Medias(CurrentLine2).Name) Then
-                        IP3 = Split(MediaParts(1), ",")
-                        ReDim ReturnS(CurrentLine).Medias(CurrentLine2).Extensions(UBound(IP3))
-                        For Qty2 = 0 To UBound(IP3)
-                            ReturnS(CurrentLine).Medias(CurrentLine2).Extensions(Qty2) = IP3(Qty2)
+                For Each MediaLine In MediaA
+                    MediaParts = Split(MediaLine, "||")
+                    If LCase(MediaParts(0)) = LCase(ReturnS(CurrentLine).Medias(CurrentMedia).Name) Then
+                        MediaExtensions = Split(MediaParts(1), ",")
+                        ReDim ReturnS(CurrentLine).Medias(CurrentMedia).Extensions(UBound(MediaExtensions))
+                        For CurrentExtension = 0 To UBound(MediaExtensions)
+                            ReturnS(CurrentLine).Medias(CurrentMedia).Extensions(CurrentExtension) = MediaExtensions(CurrentExtension)
                         Next
                         Exit For
                     End If
