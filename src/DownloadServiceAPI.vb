@@ -285,9 +285,9 @@ Public Const EventsId As String = "f95ac114-f2c6-4f9a-974b-239f359d1214"
         Dim vals As Global.System.Collections.Specialized.NameValueCollection = New Global.System.Collections.Specialized.NameValueCollection()
         Dim buff As String = ""
         ' File names are sent one per CRLF-separated line.
-        For Each IP In FilenameList
+        For Each FileName In FilenameList
             If buff <> "" Then buff &= vbCrLf
-            buff &= IP
+            buff &= FileName
         Next
         ' For system_intro and database media, the keyword is sent and FilenameList is ignored.
         If InStr(LCase(MediaType), "system_intro") > 0 Then
