@@ -210,15 +210,15 @@ Public Const EventsId As String = "f95ac114-f2c6-4f9a-974b-239f359d1214"
 
     ''Downloads the search result/updates search result with actual file location and crc/extension
     Sub DownloadFile(ByVal SearchResult As SearchResult, ByVal FilePath As String)
-        Dim g As New Global.System.Net.WebClient
+        Dim wc As New Global.System.Net.WebClient
         Try
             ' WebClient.DownloadFile overwrites any existing file at FilePath.
-            g.DownloadFile(SearchResult.DownloadURL, FilePath)
+            wc.DownloadFile(SearchResult.DownloadURL, FilePath)
         Catch ex As Exception
-            g.Dispose()
+            wc.Dispose()
             Throw ex
         End Try
-        g.Dispose()
+        wc.Dispose()
     End Sub
 
     ''Search returns download usage
@@ -317,16 +317,16 @@ Public Const EventsId As String = "f95ac114-f2c6-4f9a-974b-239f359d1214"
     ''' returned or the error rethrown.
     ''' </summary>
     Private Function DownloadString(ByVal URL As String) As String
-        Dim g As New Global.System.Net.WebClient()
+        Dim wc As New Global.System.Net.WebClient()
         Dim result As String = ""
         Try
-            result = g.DownloadString(URL)
-            g.Dispose()
-            g = Nothing
+            result = wc.DownloadString(URL)
+            wc.Dispose()
+            wc = Nothing
             Return result
         Catch ex As Exception
-            g.Dispose()
-            g = Nothing
+            wc.Dispose()
+            wc = Nothing
             Throw ex
         End Try
     End Function
