@@ -33,7 +33,7 @@ Public Const EventsId As String = "f95ac114-f2c6-4f9a-974b-239f359d1214"
     Private _Session As String
     Public UserType As Integer
     ''' <summary>
-    ''' Log in To the service And And all subsequent downloads will consume the user's Download Limit.
+    ''' Log in to the service, and all subsequent downloads will consume the user's Download Limit.
     ''' </summary>
     Public Function Login(Service As Service, UserID As String, Password As String, ProductID As String) As Boolean
 
